@@ -69,7 +69,9 @@ Public Module TaskbarProgress
     Private _taskbarInstance As ITaskbarList3 = Nothing
 
     Private Sub InitializeTaskbar()
-        If _taskbarInstance Is Nothing Then
+        ' The shell's taskbar object exists only on Windows; elsewhere (Mono) creating it aborts
+        ' the runtime instead of throwing, so it is not attempted there.
+        If _taskbarInstance Is Nothing AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
             Try
                 Dim taskbarInstanceType As Type = Type.GetTypeFromCLSID(CLSID_TaskbarList)
                 _taskbarInstance = CType(Activator.CreateInstance(taskbarInstanceType), ITaskbarList3)
