@@ -1,5 +1,3 @@
-Imports System.Collections
-
 Public Class Form1Tests
     Implements IDisposable
 
@@ -21,7 +19,7 @@ Public Class Form1Tests
         Return pairs.Select(Function(p) Item(p(0), p(1), p(2), New Byte(CInt(p(3)) - 1) {})).ToArray()
     End Function
 
-    Private Function Outside() As String
+    Private Function OutputFolder() As String
         Return Directory.CreateDirectory(Path.Combine(work, "out")).FullName
     End Function
 
@@ -65,7 +63,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub ExtractWritesOnlyTheChosenGroupsFiles()
         Dim pack = WritePack("pack.ppf", Ppf(Item("My Style", "sty", "S910", {1, 2, 3}), Item("Song", "mid", "", {4}), Item("Other", "prs", "", {5, 6})))
-        Dim out = Outside()
+        Dim out = OutputFolder()
         Extract(form, pack, out, "Styles")
         Assert.Equal({"My_Style.S910.sty", "Other.prs"}, Directory.GetFiles(out).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
         Assert.Equal(New Byte() {1, 2, 3}, IO.File.ReadAllBytes(Path.Combine(out, "My_Style.S910.sty")))
@@ -75,7 +73,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub AuthorLabelTogglesTheAboutPicture()
         Dim picture As PictureBox = GetMember(form, "pict_About")
-        Dim onClick = GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim onClick = GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance)
         onClick.Invoke(GetMember(form, "autor"), {EventArgs.Empty})
         Assert.True(picture.Visible)
         Assert.NotNull(picture.Image)
@@ -118,7 +116,7 @@ Public Class Form1Tests
     Public Sub OthersExtractsOnlyUnknownExtensions()
         Dim noExtension = Tag("ETIT", Z("Raw")).Concat(Tag("FBIN", {9})).ToArray()
         Dim pack = WritePack("pack.ppi", Ppi(Item("Reg", "rgt", "", {1}), Item("Notes", "xyz", "", {2}), noExtension))
-        Dim out = Outside()
+        Dim out = OutputFolder()
         Extract(form, pack, out, "Others")
         Assert.Equal({"Notes.xyz", "Raw.bin"}, Directory.GetFiles(out).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
     End Sub
@@ -140,7 +138,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub RecordNameLeavingTheOutputFolderIsSkipped()
         Dim pack = WritePack("pack.ppf", Ppf(Item(".", "", "", {7}), Item("Kept", "", "", {8})))
-        Dim out = Outside()
+        Dim out = OutputFolder()
         Extract(form, pack, out, "Others")
         Assert.Equal({"Kept."}, Directory.GetFiles(out).Select(Function(f) Path.GetFileName(f)).ToArray())
         Dim log As List(Of String) = GetMember(form, "logMessages")
