@@ -583,6 +583,10 @@ Public Class Form1
 #Region "6 - Eventos de ejecución"
 
     Private Sub btnExtract_Click(sender As Object, e As EventArgs) Handles btnExtract.Click
+        ' A group change re-enables Extract during a run, and RunWorkerAsync throws while the
+        ' worker is busy, so a second click is ignored before it can touch selectedGroup.
+        If bgWorkerExtract.IsBusy Then Return
+
         ' Final validation before processing
         Dim inputValidation = ValidateInputFile(inputPath)
         If Not String.IsNullOrEmpty(inputValidation) Then
@@ -829,7 +833,8 @@ Public Class Form1
 
             Dim blobLen As Integer = ReadInt32BE(data, blobPos + TAG_LENGTH)
             Dim blobDataStart As Integer = blobPos + TAG_HEADER_SIZE
-            Dim blobDataEnd As Integer = blobDataStart + blobLen
+            ' A negative length (top bit set) counts as an empty BLOB, so the search never moves back.
+            Dim blobDataEnd As Integer = blobDataStart + Math.Max(0, blobLen)
 
             LogMessage($"Processing BLOB at position {blobPos}: size {blobLen} bytes")
 

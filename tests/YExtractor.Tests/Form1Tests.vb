@@ -71,6 +71,45 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub ExtractClickedAgainDuringARunIsIgnored()
+        LoadPack(form, WritePack("pack.ppi", Ppi(Item("Kept", "sty", "", {1}), Item("Song", "mid", "", {2}))))
+        SetField(form, "outputFolder", OutputFolder())
+        ' Completion is never delivered, so the worker stays busy and shows no message.
+        SynchronizationContext.SetSynchronizationContext(New HeldPosts())
+        Run(form, "btnExtract_Click", Nothing, EventArgs.Empty)
+        CType(GetMember(form, "cmbGroupSelector"), ComboBox).SelectedItem = "Midi"
+        Assert.True(CType(GetMember(form, "btnExtract"), Button).Enabled)
+        Run(form, "btnExtract_Click", Nothing, EventArgs.Empty)
+        Assert.Equal("Styles", GetMember(form, "selectedGroup"))
+        Dim ended = Function()
+                        SyncLock GetMember(form, "lockObject")
+                            Return CType(GetMember(form, "logMessages"), List(Of String)).Any(Function(m) m.Contains("Extraction completed"))
+                        End SyncLock
+                    End Function
+        Dim deadline = DateTime.Now.AddSeconds(20)
+        While Not ended()
+            Assert.True(DateTime.Now < deadline, "the extraction did not end")
+            Thread.Sleep(10)
+        End While
+        Assert.Equal({"Kept.sty"}, Directory.GetFiles(Path.Combine(work, "out")).Select(Function(f) Path.GetFileName(f)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub BlobWithNegativeLengthIsPassedOver()
+        Dim bytes = Ppi(Item("Kept", "sty", "", {1}), Item("Lost", "sty", "", {2}), Item("Later", "sty", "", {3}))
+        Dim text = Encoding.ASCII.GetString(bytes)
+        Array.Copy(New Byte() {&HFF, &HFF, &HFF, &HF8}, 0, bytes, text.IndexOf("BLOB", text.IndexOf("BLOB") + 1) + 4, 4)
+        Dim out = OutputFolder()
+        Dim worker As BackgroundWorker = GetMember(form, "bgWorkerExtract")
+        ' Stops a scan that never ends on its own, so the test fails instead of hanging.
+        Using watchdog As New Threading.Timer(Sub(state) worker.CancelAsync(), Nothing, 10000, Timeout.Infinite)
+            Extract(form, WritePack("pack.ppi", bytes), out, "Styles")
+        End Using
+        Assert.False(worker.CancellationPending, "the scan did not end")
+        Assert.Equal({"Kept.sty", "Later.sty"}, Directory.GetFiles(out).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub AuthorLabelTogglesTheAboutPicture()
         Dim picture As PictureBox = GetMember(form, "pict_About")
         Dim onClick = GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance)

@@ -74,3 +74,11 @@ Public Module FormDriver
         Run(form, "bgWorkerExtract_DoWork", Nothing, New DoWorkEventArgs(Nothing))
     End Sub
 End Module
+
+''' <summary>A synchronization context that drops what is posted to it, such as a worker's completion.</summary>
+Public Class HeldPosts
+    Inherits SynchronizationContext
+
+    Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+    End Sub
+End Class
