@@ -101,6 +101,10 @@ Public Class Form1
     ''' Filled by bgWorkerExtract under lockObject and cleared at the start of each run.
     ''' </summary>
     Private records As New List(Of DetectedRecord)
+    ''' <summary>
+    ''' Files ExtractRecords has written in the current run; skipped or failed records are not counted.
+    ''' </summary>
+    Private extractedCount As Integer
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Initialize UI state using shared variables
@@ -651,13 +655,17 @@ Public Class Form1
 
             If bgWorkerExtract.CancellationPending Then
                 LogMessage("Operation cancelled during scanning")
+                e.Cancel = True
                 Return
             End If
 
             ' Start extraction
             ExtractRecords(data)
+            e.Cancel = bgWorkerExtract.CancellationPending
 
-            LogMessage($"Extraction completed. Total files extracted: {records.Count}")
+            LogMessage($"Extraction completed. Total files extracted: {extractedCount}")
+            ' Only a run that got here has a result; after a caught error it stays Nothing.
+            e.Result = extractedCount
 
         Catch ex As OutOfMemoryException
             LogMessage($"Out of memory error: {ex.Message}")
@@ -1052,6 +1060,7 @@ Public Class Form1
 
     Private Sub ExtractRecords(data() As Byte)
         LogMessage($"Starting extraction phase for {records.Count} records")
+        extractedCount = 0
         bgWorkerExtract.ReportProgress(0, "extract")
 
         ' Progress is (i + 1) * 100 / count, converted with CInt, which rounds halves to even.
@@ -1102,6 +1111,7 @@ Public Class Form1
                 ' short. Take with a zero or negative BinLength yields no bytes, which writes an
                 ' empty file.
                 File.WriteAllBytes(outPath, data.Skip(rec.BinStart).Take(rec.BinLength).ToArray())
+                extractedCount += 1
 
                 ' Progress logging every N files
                 If i Mod 10 = 0 Then
@@ -1161,11 +1171,13 @@ Public Class Form1
         ElseIf e.Error IsNot Nothing Then
             LogMessage($"Operation failed with error: {e.Error.Message}")
             MessageBox.Show($"Operation failed: {e.Error.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        ElseIf e.Result Is Nothing Then
+            ' DoWork caught the error and has already shown it.
+            LogMessage("Operation ended with an error")
         Else
-            ' records.Count is the number of matching records the scan found, including any later
-            ' skipped while writing.
-            LogMessage($"Operation completed successfully. {records.Count} files extracted.")
-            MessageBox.Show($"Successfully extracted {records.Count} files from group '{selectedGroup}'.", "Extraction Complete", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ' The result counts only the files written, not records skipped while writing.
+            LogMessage($"Operation completed successfully. {e.Result} files extracted.")
+            MessageBox.Show($"Successfully extracted {e.Result} files from group '{selectedGroup}'.", "Extraction Complete", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
     End Sub
 
@@ -2167,17 +2179,15 @@ Public Class Form1
 
             ' Most common audio sample rates and their exponents
             Select Case exponent
-                Case &H400E ' 44100 Hz
-                    Return 44100
-                Case &H400F ' 48000 Hz
-                    Return 48000
+                Case &H400E ' 44100 Hz, or 48000 Hz, which has the same exponent and mantissa BB80...
+                    Return If(mantissa = &HBB800000, 48000, 44100)
                 Case &H400D ' 22050 Hz
                     Return 22050
-                Case &H4010 ' 96000 Hz
+                Case &H400F ' 96000 Hz
                     Return 96000
                 Case Else
-                    ' Approximate conversion
-                    Return CInt(mantissa / -2147483648.0 * (2 ^ (exponent - 16383)))
+                    ' Approximate conversion; the mantissa's top 32 bits are read unsigned
+                    Return CInt((mantissa And &HFFFFFFFFL) / 2147483648.0 * (2 ^ (exponent - 16383)))
             End Select
 
         Catch
