@@ -179,7 +179,7 @@ Public Class Form1
             If format = "PPF" Then
                 ' Linear scan for EEXT entries
                 Dim pos As Integer = 0
-                While pos < data.Length - 8
+                While pos < data.Length - TAG_HEADER_SIZE
                     Dim eextPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes(TAG_EEXT), pos)
                     If eextPos = -1 Then Exit While
                     ' Stops when the 8-byte tag header would reach the last byte, before
@@ -219,7 +219,7 @@ Public Class Form1
                 ' file cannot push the search past the array.
                 Dim containerEnd As Integer = Math.Min(headerContentPos + headerLen, data.Length)
                 Dim pos As Integer = headerContentPos
-                While pos < containerEnd - 8
+                While pos < containerEnd - TAG_HEADER_SIZE
                     Dim eextPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes(TAG_EEXT), pos, containerEnd - pos)
                     If eextPos = -1 Then Exit While
                     If eextPos + TAG_HEADER_SIZE > containerEnd Then Exit While
@@ -787,9 +787,9 @@ Public Class Form1
             End If
 
             ' Progress reporting
-            If recordCount Mod 10 = 0 OrElse pos Mod SCAN_PROGRESS_INTERVAL = 0 Then
-                ' recordCount Mod 10 = 0 is also true while no record has been found yet, so every
-                ' EUID reports progress until the first match.
+            If recordCount Mod PROGRESS_REPORT_INTERVAL = 0 OrElse pos Mod SCAN_PROGRESS_INTERVAL = 0 Then
+                ' The record test is also true while no record has been found yet, so every EUID
+                ' reports progress until the first match.
                 bgWorkerExtract.ReportProgress(0, "scan")
             End If
 
@@ -835,7 +835,7 @@ Public Class Form1
         Dim pos As Integer = headerContentPos
 
         ' Search for BLOB sections within PACK
-        While pos < containerEnd - 8 AndAlso Not bgWorkerExtract.CancellationPending
+        While pos < containerEnd - TAG_HEADER_SIZE AndAlso Not bgWorkerExtract.CancellationPending
             Dim blobPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes(TAG_BLOB), pos, containerEnd - pos)
             If blobPos = -1 Then Exit While
 
@@ -863,7 +863,7 @@ Public Class Form1
             pos = blobDataEnd
 
             ' Progress reporting
-            If recordCount Mod 10 = 0 Then
+            If recordCount Mod PROGRESS_REPORT_INTERVAL = 0 Then
                 bgWorkerExtract.ReportProgress(0, "scan")
             End If
         End While
@@ -896,7 +896,7 @@ Public Class Form1
             ' Tags are read in any order until the first FBIN. The extension stays "bin" when no
             ' EEXT comes before it, and "bin" is in no group, so such items pass only under
             ' Others.
-            While pos < blobEnd - 8
+            While pos < blobEnd - TAG_HEADER_SIZE
                 If pos + 4 > blobEnd Then Exit While
                 Dim tagName As String = Encoding.ASCII.GetString(data, pos, 4)
 
@@ -1114,7 +1114,7 @@ Public Class Form1
                 extractedCount += 1
 
                 ' Progress logging every N files
-                If i Mod 10 = 0 Then
+                If i Mod PROGRESS_REPORT_INTERVAL = 0 Then
                     LogMessage($"Extracted {i + 1}/{records.Count} files")
                 End If
 
@@ -1491,15 +1491,15 @@ Public Class Form1
         Dim bestETITPos As Integer = -1
 
         Dim etitPos As Integer = searchStart
-        While etitPos < xmlBinStart - 8
+        While etitPos < xmlBinStart - TAG_HEADER_SIZE
             Dim foundPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes(TAG_ETIT), etitPos, xmlBinStart - etitPos)
             If foundPos = -1 Then Exit While
 
             Try
-                Dim etitLen As Integer = ReadInt32BE(data, foundPos + 4)
+                Dim etitLen As Integer = ReadInt32BE(data, foundPos + TAG_LENGTH)
                 ' An ETIT whose content would run past the XML start is not taken as its title.
-                If foundPos + 8 + etitLen <= xmlBinStart Then
-                    Dim etitName As String = Encoding.ASCII.GetString(data, foundPos + 8, etitLen).Trim(vbNullChar)
+                If foundPos + TAG_HEADER_SIZE + etitLen <= xmlBinStart Then
+                    Dim etitName As String = Encoding.ASCII.GetString(data, foundPos + TAG_HEADER_SIZE, etitLen).Trim(vbNullChar)
 
                     ' Keep the closest ETIT before the XML
                     If foundPos > bestETITPos Then
@@ -1510,7 +1510,7 @@ Public Class Form1
 
                 ' Jumping past the ETIT content skips tag-like bytes inside the title. If the
                 ' length read throws, the search resumes one byte later.
-                etitPos = foundPos + 8 + etitLen
+                etitPos = foundPos + TAG_HEADER_SIZE + etitLen
             Catch
                 etitPos = foundPos + 1
             End Try
@@ -3091,15 +3091,15 @@ Public Class Form1
     Private Sub PerformPPFDetailedScan(data As Byte(), dataLen As Integer)
         Dim pos As Integer = 0
 
-        While pos < dataLen - 8
+        While pos < dataLen - TAG_HEADER_SIZE
             ' Search for EEXT
             Dim eextPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes(TAG_EEXT), pos)
             If eextPos = -1 Then Exit While
 
-            If eextPos + 8 > dataLen Then Exit While
+            If eextPos + TAG_HEADER_SIZE > dataLen Then Exit While
 
-            Dim eextLen As Integer = ReadInt32BE(data, eextPos + 4)
-            Dim dataPos As Integer = eextPos + 8
+            Dim eextLen As Integer = ReadInt32BE(data, eextPos + TAG_LENGTH)
+            Dim dataPos As Integer = eextPos + TAG_HEADER_SIZE
 
             If dataPos + eextLen <= dataLen Then
                 Dim ext As String = Encoding.ASCII.GetString(data, dataPos, eextLen).Trim(vbNullChar).ToLower()
@@ -3122,7 +3122,7 @@ Public Class Form1
                 ' whose content would cross the EEXT leaves the name as Unknown.
                 Dim etitPos As Integer = -1
                 For i As Integer = eextPos - 4 To searchStart Step -1
-                    If i + 8 <= eextPos AndAlso i >= searchStart Then
+                    If i + TAG_HEADER_SIZE <= eextPos AndAlso i >= searchStart Then
                         Dim tag As String = Encoding.ASCII.GetString(data, i, 4)
                         If tag = TAG_ETIT Then
                             etitPos = i
@@ -3132,9 +3132,9 @@ Public Class Form1
                 Next
 
                 If etitPos <> -1 Then
-                    Dim etitLen As Integer = ReadInt32BE(data, etitPos + 4)
-                    If etitPos + 8 + etitLen <= eextPos Then
-                        name = Encoding.ASCII.GetString(data, etitPos + 8, etitLen).Trim(vbNullChar)
+                    Dim etitLen As Integer = ReadInt32BE(data, etitPos + TAG_LENGTH)
+                    If etitPos + TAG_HEADER_SIZE + etitLen <= eextPos Then
+                        name = Encoding.ASCII.GetString(data, etitPos + TAG_HEADER_SIZE, etitLen).Trim(vbNullChar)
                     End If
                 End If
 
@@ -3144,24 +3144,24 @@ Public Class Form1
                 ' other bytes one at a time. Stopping 8 bytes short of the end keeps the 4-byte
                 ' length read in range. Items with no FBIN before the end get no row, and Size
                 ' shows the FBIN length as read.
-                While nextPos < dataLen - 8
+                While nextPos < dataLen - TAG_HEADER_SIZE
                     Dim tagName As String = Encoding.ASCII.GetString(data, nextPos, 4)
 
                     If tagName = TAG_EICO Then
-                        Dim eicoLen As Integer = ReadInt32BE(data, nextPos + 4)
-                        If nextPos + 8 + eicoLen <= dataLen Then
-                            icon = Encoding.ASCII.GetString(data, nextPos + 8, eicoLen).Trim(vbNullChar)
+                        Dim eicoLen As Integer = ReadInt32BE(data, nextPos + TAG_LENGTH)
+                        If nextPos + TAG_HEADER_SIZE + eicoLen <= dataLen Then
+                            icon = Encoding.ASCII.GetString(data, nextPos + TAG_HEADER_SIZE, eicoLen).Trim(vbNullChar)
                         End If
-                        nextPos += 8 + eicoLen
+                        nextPos += TAG_HEADER_SIZE + eicoLen
                     ElseIf tagName = TAG_FBIN Then
-                        binLen = ReadInt32BE(data, nextPos + 4)
+                        binLen = ReadInt32BE(data, nextPos + TAG_LENGTH)
 
                         ' Create record
                         fastScanRecords.Add(New DetectedRecord With {
                             .Name = name,
                             .Extension = ext,
                             .Icon = icon,
-                            .BinStart = nextPos + 8,
+                            .BinStart = nextPos + TAG_HEADER_SIZE,
                             .BinLength = binLen
                         })
                         Exit While
@@ -3183,8 +3183,8 @@ Public Class Form1
         Dim packPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes(TAG_PACK), 0)
         If packPos = -1 Then Exit Sub
 
-        Dim packLen As Integer = ReadInt32BE(data, packPos + 4)
-        Dim packDataPos As Integer = packPos + 8
+        Dim packLen As Integer = ReadInt32BE(data, packPos + TAG_LENGTH)
+        Dim packDataPos As Integer = packPos + TAG_HEADER_SIZE
         ' Works like the PPF scan but is confined to the PACK content. The EEXT search, the ETIT
         ' look-back and the forward tag scan all stop at packEnd, which is clamped to the data
         ' length.
@@ -3192,15 +3192,15 @@ Public Class Form1
 
         Dim pos As Integer = packDataPos
 
-        While pos < packEnd - 8
+        While pos < packEnd - TAG_HEADER_SIZE
             ' Search for EEXT within PACK
             Dim eextPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes(TAG_EEXT), pos, packEnd - pos)
             If eextPos = -1 Then Exit While
 
-            If eextPos + 8 > packEnd Then Exit While
+            If eextPos + TAG_HEADER_SIZE > packEnd Then Exit While
 
-            Dim eextLen As Integer = ReadInt32BE(data, eextPos + 4)
-            Dim dataPos As Integer = eextPos + 8
+            Dim eextLen As Integer = ReadInt32BE(data, eextPos + TAG_LENGTH)
+            Dim dataPos As Integer = eextPos + TAG_HEADER_SIZE
 
             If dataPos + eextLen <= packEnd Then
                 Dim ext As String = Encoding.ASCII.GetString(data, dataPos, eextLen).Trim(vbNullChar).ToLower()
@@ -3221,7 +3221,7 @@ Public Class Form1
                 ' The look-back never starts before the PACK content start.
                 Dim etitPos As Integer = -1
                 For i As Integer = eextPos - 4 To searchStart Step -1
-                    If i + 8 <= eextPos AndAlso i >= searchStart Then
+                    If i + TAG_HEADER_SIZE <= eextPos AndAlso i >= searchStart Then
                         Dim tag As String = Encoding.ASCII.GetString(data, i, 4)
                         If tag = TAG_ETIT Then
                             etitPos = i
@@ -3231,32 +3231,32 @@ Public Class Form1
                 Next
 
                 If etitPos <> -1 Then
-                    Dim etitLen As Integer = ReadInt32BE(data, etitPos + 4)
-                    If etitPos + 8 + etitLen <= eextPos Then
-                        name = Encoding.ASCII.GetString(data, etitPos + 8, etitLen).Trim(vbNullChar)
+                    Dim etitLen As Integer = ReadInt32BE(data, etitPos + TAG_LENGTH)
+                    If etitPos + TAG_HEADER_SIZE + etitLen <= eextPos Then
+                        name = Encoding.ASCII.GetString(data, etitPos + TAG_HEADER_SIZE, etitLen).Trim(vbNullChar)
                     End If
                 End If
 
                 ' Search for EICO and FBIN
                 Dim nextPos As Integer = dataPos + eextLen
-                While nextPos < packEnd - 8
+                While nextPos < packEnd - TAG_HEADER_SIZE
                     Dim tagName As String = Encoding.ASCII.GetString(data, nextPos, 4)
 
                     If tagName = TAG_EICO Then
-                        Dim eicoLen As Integer = ReadInt32BE(data, nextPos + 4)
-                        If nextPos + 8 + eicoLen <= packEnd Then
-                            icon = Encoding.ASCII.GetString(data, nextPos + 8, eicoLen).Trim(vbNullChar)
+                        Dim eicoLen As Integer = ReadInt32BE(data, nextPos + TAG_LENGTH)
+                        If nextPos + TAG_HEADER_SIZE + eicoLen <= packEnd Then
+                            icon = Encoding.ASCII.GetString(data, nextPos + TAG_HEADER_SIZE, eicoLen).Trim(vbNullChar)
                         End If
-                        nextPos += 8 + eicoLen
+                        nextPos += TAG_HEADER_SIZE + eicoLen
                     ElseIf tagName = TAG_FBIN Then
-                        binLen = ReadInt32BE(data, nextPos + 4)
+                        binLen = ReadInt32BE(data, nextPos + TAG_LENGTH)
 
                         ' Create record
                         fastScanRecords.Add(New DetectedRecord With {
                             .Name = name,
                             .Extension = ext,
                             .Icon = icon,
-                            .BinStart = nextPos + 8,
+                            .BinStart = nextPos + TAG_HEADER_SIZE,
                             .BinLength = binLen
                         })
                         Exit While
