@@ -739,10 +739,10 @@ Public Class Form1
         Dim allExtsSet As HashSet(Of String) = EXT_GROUPS.SelectMany(Function(kv) kv.Value).ToHashSet
 
         Dim pos As Integer = 0
-        Dim data_len As Integer = data.Length
+        Dim dataLen As Integer = data.Length
         Dim recordCount As Integer = 0
 
-        While pos < data_len - 12 AndAlso Not bgWorkerExtract.CancellationPending
+        While pos < dataLen - 12 AndAlso Not bgWorkerExtract.CancellationPending
             ' 1. Search for 'EUID'
             Dim euidPos As Integer = FindBytes(data, Encoding.ASCII.GetBytes("EUID"), pos)
             If euidPos = -1 Then Exit While
@@ -978,32 +978,32 @@ Public Class Form1
         Dim pos As Integer = nameEnd
         Dim eext As String = "bin"
         Dim eico As String = ""
-        Dim data_len As Integer = data.Length
+        Dim dataLen As Integer = data.Length
 
-        While pos < data_len - TAG_HEADER_SIZE
-            If pos + 4 > data_len Then Exit While
+        While pos < dataLen - TAG_HEADER_SIZE
+            If pos + 4 > dataLen Then Exit While
             Dim tagName As String = Encoding.ASCII.GetString(data, pos, 4)
 
             Select Case tagName
                 ' EEXT
                 Case TAG_EEXT
-                    If pos + TAG_HEADER_SIZE > data_len Then Exit While
+                    If pos + TAG_HEADER_SIZE > dataLen Then Exit While
                     Dim eextLen As Integer = ReadInt32BE(data, pos + TAG_LENGTH)
-                    If pos + TAG_HEADER_SIZE + eextLen > data_len Then Exit While
+                    If pos + TAG_HEADER_SIZE + eextLen > dataLen Then Exit While
                     eext = Encoding.ASCII.GetString(data, pos + TAG_HEADER_SIZE, eextLen).Trim(vbNullChar).ToLower()
                     pos += TAG_HEADER_SIZE + eextLen
 
                 ' EICO
                 Case TAG_EICO
-                    If pos + TAG_HEADER_SIZE > data_len Then Exit While
+                    If pos + TAG_HEADER_SIZE > dataLen Then Exit While
                     Dim eicoLen As Integer = ReadInt32BE(data, pos + TAG_LENGTH)
-                    If pos + TAG_HEADER_SIZE + eicoLen > data_len Then Exit While
+                    If pos + TAG_HEADER_SIZE + eicoLen > dataLen Then Exit While
                     eico = Encoding.ASCII.GetString(data, pos + TAG_HEADER_SIZE, eicoLen).Trim(vbNullChar)
                     pos += TAG_HEADER_SIZE + eicoLen
 
                 Case TAG_FBIN
                     ' FBIN: Final section
-                    If pos + TAG_HEADER_SIZE > data_len Then Exit While
+                    If pos + TAG_HEADER_SIZE > dataLen Then Exit While
                     Dim fbinLen As Integer = ReadInt32BE(data, pos + TAG_LENGTH)
                     Dim fbinDataStart As Integer = pos + TAG_HEADER_SIZE
 
@@ -1031,7 +1031,7 @@ Public Class Form1
 
                 Case Else
                     ' Unknown tag -> Search for next known tag
-                    Dim nextTagPos As Integer = FindNextTag(data, pos, Math.Min(pos + MAX_TAG_SEARCH_DISTANCE, data_len))
+                    Dim nextTagPos As Integer = FindNextTag(data, pos, Math.Min(pos + MAX_TAG_SEARCH_DISTANCE, dataLen))
                     If nextTagPos = -1 Then
                         pos += 1
                     Else
@@ -2578,16 +2578,9 @@ Public Class Form1
 
             Dim resultStream As New List(Of Byte)
 
-            ' Add FORM header (12 bytes) - will update size later
-            resultStream.AddRange(aiffData.Take(12))
-
-            Dim pos As Integer = 12
-            Dim aiffAudioDataStartPos As Integer = 12
-            Dim aiffFullLen As Integer = aiffData.Length
-
             ' Find SSND chunk position
             Dim ssndPos As Integer = -1
-            pos = 12
+            Dim pos As Integer = 12
             While pos < aiffData.Length - 8
                 Dim chunkTag As String = Encoding.ASCII.GetString(aiffData, pos, 4)
                 Dim chunkSize As Integer = ReadInt32BE(aiffData, pos + 4)
@@ -2607,7 +2600,6 @@ Public Class Form1
             End If
 
             ' Insert MARK and INST chunks before SSND
-            resultStream.Clear()
             ' MARK and then INST are inserted directly before SSND. Example: a 1,000-byte input
             ' plus the 44-byte MARK and 28-byte INST gives 1,072 bytes and a FORM size of 1,064.
             resultStream.AddRange(aiffData.Take(ssndPos))
