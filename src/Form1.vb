@@ -41,7 +41,7 @@ Public Class Form1
 
 #Region "2 - Variables globales"
 
-    ' Collections for YTWV/AIFF Integration (Version B/Light)
+    ' Collections for YTWV/AIFF Integration
     Private voiceIndex As New List(Of VoiceIndexItem)
     ''' <summary>
     ''' Lookups use the waveFilePath or waveFile text from voice XML directly, with the default
@@ -650,7 +650,7 @@ Public Class Form1
                 records.Clear()
             End SyncLock
 
-            ' Start detailed scan using the new hierarchical logic
+            ' Start detailed scan for the file's format
             ScanForRecords(data)
 
             If bgWorkerExtract.CancellationPending Then
@@ -1284,7 +1284,7 @@ Public Class Form1
     ''' processors.
     ''' </summary>
     Private Function GetSelectedOutputFormat() As String
-        ' Version B/Light: Always use AIFF
+        ' Light version: Always use AIFF
         Return "AIFF"
     End Function
 
