@@ -153,7 +153,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub OthersExtractsOnlyUnknownExtensions()
-        Dim noExtension = Tag("ETIT", Z("Raw")).Concat(Tag("FBIN", {9})).ToArray()
+        Dim noExtension = Tag("ETIT", NulTerminated("Raw")).Concat(Tag("FBIN", {9})).ToArray()
         Dim pack = WritePack("pack.ppi", Ppi(Item("Reg", "rgt", "", {1}), Item("Notes", "xyz", "", {2}), noExtension))
         Dim out = OutputFolder()
         Extract(form, pack, out, "Others")

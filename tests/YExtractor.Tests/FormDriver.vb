@@ -13,23 +13,23 @@ Public Module FormDriver
         Return Encoding.ASCII.GetBytes(name).Concat(length).Concat(content).ToArray()
     End Function
 
-    Public Function Z(text As String) As Byte()
+    Public Function NulTerminated(text As String) As Byte()
         Return Encoding.ASCII.GetBytes(text & vbNullChar)
     End Function
 
     ''' <summary>ETIT, EEXT, EICO (when given) and FBIN: the body of a PPF entry or a PPI BLOB.</summary>
     Public Function Item(name As String, ext As String, icon As String, data As Byte()) As Byte()
-        Dim icoTag = If(icon = "", {}, Tag("EICO", Z(icon)))
-        Return Tag("ETIT", Z(name)).Concat(Tag("EEXT", Z(ext))).Concat(icoTag).Concat(Tag("FBIN", data)).ToArray()
+        Dim icoTag = If(icon = "", {}, Tag("EICO", NulTerminated(icon)))
+        Return Tag("ETIT", NulTerminated(name)).Concat(Tag("EEXT", NulTerminated(ext))).Concat(icoTag).Concat(Tag("FBIN", data)).ToArray()
     End Function
 
     Public Function Ppf(ParamArray items As Byte()()) As Byte()
-        Return Encoding.ASCII.GetBytes("XPFH").Concat(items.SelectMany(Function(i) Tag("EUID", Z("hash")).Concat(i))).ToArray()
+        Return Encoding.ASCII.GetBytes("XPFH").Concat(items.SelectMany(Function(i) Tag("EUID", NulTerminated("hash")).Concat(i))).ToArray()
     End Function
 
     Public Function Ppi(ParamArray items As Byte()()) As Byte()
         Dim blobs = items.SelectMany(Function(i) Tag("BLOB", i))
-        Return Encoding.ASCII.GetBytes("XPIH").Concat(Tag("PACK", Tag("ETIT", Z("Pack")).Concat(blobs).ToArray())).ToArray()
+        Return Encoding.ASCII.GetBytes("XPIH").Concat(Tag("PACK", Tag("ETIT", NulTerminated("Pack")).Concat(blobs).ToArray())).ToArray()
     End Function
 
     Public Function NewForm() As Form1
